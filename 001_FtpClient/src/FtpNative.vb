@@ -120,7 +120,7 @@ Public Partial Module FtpNative
         Dim lngLogis1 As Long
         ' An empty proxy means a direct connection. Any other value is passed as the proxy name
         ' list.
-        If strProxy <> "" Then lngInternetOpen = InternetOpen("WININET", INTERNET_OPEN_TYPE_PROXY, strProxy, Nothing, 0) Else lngInternetOpen = InternetOpen("WININET", INTERNET_OPEN_TYPE_DIRECT, Nothing, Nothing, 0)
+        If strProxy <> "" Then lngInternetOpen = InternetOpen("WININET", INTERNET_OPEN_TYPE_PROXY, strProxy, "", 0) Else lngInternetOpen = InternetOpen("WININET", INTERNET_OPEN_TYPE_DIRECT, "", "", 0)
         If lngInternetOpen = 0 Then
             ' Err.LastDllError is read straight after the failing call, before any other API call
             ' can overwrite it.
