@@ -67,13 +67,21 @@ namespace NStart.Tests
 			}
 		}
 
+		/// <summary>The installer stand-in may still be starting when the launcher ends: waits for its log.</summary>
+		bool InstallerStarted()
+		{
+			for (int i = 0; i < 100 && !File.Exists(InstallerLog); i++)
+				System.Threading.Thread.Sleep(100);
+			return File.Exists(InstallerLog);
+		}
+
 		[Fact]
 		public void WithoutEarlierInstallOnlyTheInstallerStarts()
 		{
 			CopyToApp(Readme);
 			CopyToApp(Installer);
 			Assert.True(RunLauncher());
-			Assert.True(File.Exists(InstallerLog));
+			Assert.True(InstallerStarted());
 			Assert.False(Directory.Exists(Path.Combine(Home, ".config", "Cylavio")));
 		}
 
@@ -101,7 +109,7 @@ namespace NStart.Tests
 				"-8355712", "-16777077", "-16777216", "6",
 				"1", "1" };
 			Assert.Equal(expected, File.ReadAllLines(Regi));
-			Assert.True(File.Exists(InstallerLog));
+			Assert.True(InstallerStarted());
 		}
 
 		[Fact]
@@ -134,7 +142,7 @@ namespace NStart.Tests
 			Assert.True(RunLauncher());
 
 			Assert.False(File.Exists(Regi));
-			Assert.True(File.Exists(InstallerLog));
+			Assert.True(InstallerStarted());
 		}
 
 		[Fact]
