@@ -215,25 +215,22 @@ int InternetConnectA(int session, const char *server, int port, const char *user
     return h;
 }
 
-static int command(int connect, const char *cmd, const char *arg)
+static int command(int connect, const char *cmd, const char *arg, int want)
 {
     struct handle *c = get(connect, CONNECT);
     int e;
     if (!c) return fail(ERROR_INVALID_HANDLE);
-    return (e = expect(c, cmd, arg, 2)) ? fail(e) : 1;
+    return (e = expect(c, cmd, arg, want)) ? fail(e) : 1;
 }
 
-int FtpSetCurrentDirectoryA(int connect, const char *dir) { return command(connect, "CWD", dir); }
-int FtpCreateDirectoryA(int connect, const char *dir) { return command(connect, "MKD", dir); }
-int FtpRemoveDirectoryA(int connect, const char *dir) { return command(connect, "RMD", dir); }
-int FtpDeleteFileA(int connect, const char *file) { return command(connect, "DELE", file); }
+int FtpSetCurrentDirectoryA(int connect, const char *dir) { return command(connect, "CWD", dir, 2); }
+int FtpCreateDirectoryA(int connect, const char *dir) { return command(connect, "MKD", dir, 2); }
+int FtpRemoveDirectoryA(int connect, const char *dir) { return command(connect, "RMD", dir, 2); }
+int FtpDeleteFileA(int connect, const char *file) { return command(connect, "DELE", file, 2); }
 
 int FtpRenameFileA(int connect, const char *from, const char *to)
 {
-    struct handle *c = get(connect, CONNECT);
-    int e;
-    if (!c) return fail(ERROR_INVALID_HANDLE);
-    return (e = expect(c, "RNFR", from, 3)) || (e = expect(c, "RNTO", to, 2)) ? fail(e) : 1;
+    return command(connect, "RNFR", from, 3) && command(connect, "RNTO", to, 2);
 }
 
 int FtpGetCurrentDirectoryA(int connect, char *dir, int *length)
@@ -295,25 +292,27 @@ int InternetFindNextFileA(int find, WIN32_FIND_DATA *data)
     return 1;
 }
 
-/* Copies the data connection into the file (get) or the file into it (put), then reads the
+/* Copies the data connection into the file (fetch) or the file into it (put), then reads the
  * server's closing reply. */
-static int copy(struct handle *c, int type, const char *cmd, const char *remote, const char *local, int get)
+static int copy(int connect, int type, const char *cmd, const char *remote, const char *local, int fetch)
 {
+    struct handle *c = get(connect, CONNECT);
     char buffer[65536];
-    FILE *file = get ? NULL : fopen(local, "rb");
+    FILE *file;
     ssize_t n;
     int d, e;
-    if (!get && !file) return fail(ERROR_FILE_NOT_FOUND);
+    if (!c) return fail(ERROR_INVALID_HANDLE);
+    if (!fetch && !(file = fopen(local, "rb"))) return fail(ERROR_FILE_NOT_FOUND);
     if ((d = transfer(c, (type & 3) == FTP_TRANSFER_TYPE_ASCII ? "A" : "I", cmd, remote, &e)) < 0) {
-        if (file) fclose(file);
+        if (!fetch) fclose(file);
         return fail(e);
     }
-    if (get && !(file = fopen(local, "wb"))) {
+    if (fetch && !(file = fopen(local, "wb"))) {
         close(d);
         expect(c, NULL, NULL, 2);
         return fail(ERROR_PATH_NOT_FOUND);
     }
-    if (get)
+    if (fetch)
         while ((n = read(d, buffer, sizeof buffer)) > 0) fwrite(buffer, 1, n, file);
     else
         while ((n = fread(buffer, 1, sizeof buffer, file)) > 0) send(d, buffer, n, MSG_NOSIGNAL);
@@ -324,14 +323,12 @@ static int copy(struct handle *c, int type, const char *cmd, const char *remote,
 
 int FtpGetFileA(int connect, const char *remote, const char *local, int fail_if_exists, int attributes, int flags, int context)
 {
-    struct handle *c = get(connect, CONNECT);
-    return c ? copy(c, flags, "RETR", remote, local, 1) : fail(ERROR_INVALID_HANDLE);
+    return copy(connect, flags, "RETR", remote, local, 1);
 }
 
 int FtpPutFileA(int connect, const char *local, const char *remote, int flags, int context)
 {
-    struct handle *c = get(connect, CONNECT);
-    return c ? copy(c, flags, "STOR", remote, local, 0) : fail(ERROR_INVALID_HANDLE);
+    return copy(connect, flags, "STOR", remote, local, 0);
 }
 
 int InternetGetLastResponseInfoA(int *code, char *buffer, int *length)
