@@ -217,9 +217,8 @@ namespace NStart
 
 					Key1.Close();
 
-					// Defaults are set before the inner try. When a subkey is missing, OpenSubKey
-					// returns null and the next GetValue throws. Every value from that point on
-					// then keeps these defaults, even those in later subkeys.
+					// Defaults are set before the inner try. A subkey that is missing (OpenSubKey
+					// returns null) is skipped and its values keep these defaults.
 					AWin6=0;
 					AWin7="";
 
@@ -246,42 +245,52 @@ namespace NStart
 					{
 						Key1=Microsoft.Win32.Registry.CurrentUser;
 						Key1=Key1.OpenSubKey(@"software\dortanix\野球簿\Ball");
+						if (Key1!=null)
+						{
+							AWin6=(int)Key1.GetValue("Bold",0);
+							AWin7=(string)Key1.GetValue("Chara","");
+							AWin8=(int)Key1.GetValue("Color",Color.Black.ToArgb());
+							AWin9=(string)Key1.GetValue("Font","");
+							AWin10=(int)Key1.GetValue("FSize",9);
+							AWin11=(int)Key1.GetValue("Ita",0);
 
-						AWin6=(int)Key1.GetValue("Bold",0);
-						AWin7=(string)Key1.GetValue("Chara","");
-						AWin8=(int)Key1.GetValue("Color",Color.Black.ToArgb());
-						AWin9=(string)Key1.GetValue("Font","");
-						AWin10=(int)Key1.GetValue("FSize",9);
-						AWin11=(int)Key1.GetValue("Ita",0);
+							Key1.Close();
+						}
 
 						Key1=Microsoft.Win32.Registry.CurrentUser;
 						Key1=Key1.OpenSubKey(@"software\dortanix\野球簿\Print\Data");
+						if (Key1!=null)
+						{
+							AWin14=(int)Key1.GetValue("Even",Color.Black.ToArgb());
+							AWin15=(int)Key1.GetValue("Item",Color.Black.ToArgb());
+							AWin16=(int)Key1.GetValue("Line",Color.Black.ToArgb());
+							AWin17=(int)Key1.GetValue("Odd",Color.FromArgb(0,0,100).ToArgb());
 
-						AWin14=(int)Key1.GetValue("Even",Color.Black.ToArgb());
-						AWin15=(int)Key1.GetValue("Item",Color.Black.ToArgb());
-						AWin16=(int)Key1.GetValue("Line",Color.Black.ToArgb());
-						AWin17=(int)Key1.GetValue("Odd",Color.FromArgb(0,0,100).ToArgb());
-
-						Key1.Close();
+							Key1.Close();
+						}
 
 						Key1=Microsoft.Win32.Registry.CurrentUser;
 						Key1=Key1.OpenSubKey(@"software\dortanix\野球簿\Print\Game");
+						if (Key1!=null)
+						{
+							AWin18=(int)Key1.GetValue("Det",Color.Gray.ToArgb());
+							AWin19=(int)Key1.GetValue("Line",Color.DarkBlue.ToArgb());
+							AWin20=(int)Key1.GetValue("Pla",Color.Black.ToArgb());
+							ALose3=(int)Key1.GetValue("Sub",Color.Gray.ToArgb());
 
-						AWin18=(int)Key1.GetValue("Det",Color.Gray.ToArgb());
-						AWin19=(int)Key1.GetValue("Line",Color.DarkBlue.ToArgb());
-						AWin20=(int)Key1.GetValue("Pla",Color.Black.ToArgb());
-						ALose3=(int)Key1.GetValue("Sub",Color.Gray.ToArgb());
-
-						Key1.Close();
+							Key1.Close();
+						}
 
 						Key1=Microsoft.Win32.Registry.CurrentUser;
 						Key1=Key1.OpenSubKey(@"software\dortanix\野球簿\Years");
+						if (Key1!=null)
+						{
+							ALose4=(int)Key1.GetValue("AutoC",1);
 
-						ALose4=(int)Key1.GetValue("AutoC",1);
+							ALose5=(int)Key1.GetValue("AutoY",0);
 
-						ALose5=(int)Key1.GetValue("AutoY",0);
-
-						Key1.Close();
+							Key1.Close();
+						}
 					}
 					catch
 					{
@@ -344,6 +353,14 @@ namespace NStart
 				{
 					if (sw1!=null)
 					{
+						// Closed so that the file can be deleted; a close that fails again is ignored.
+						try
+						{
+							sw1.Close();
+						}
+						catch
+						{
+						}
 						sw1=null;
 					}
 					// Whatever is left of the file is removed, and the installer still runs.

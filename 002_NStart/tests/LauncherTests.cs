@@ -113,7 +113,7 @@ namespace NStart.Tests
 		}
 
 		[Fact]
-		public void MissingSubkeyLeavesDefaultsForAllLaterValues()
+		public void MissingSubkeysKeepDefaultsAndLaterSavedSettingsAreCarried()
 		{
 			CopyToApp(Readme);
 			CopyToApp(Installer);
@@ -128,7 +128,7 @@ namespace NStart.Tests
 			Assert.Equal(35, lines.Length);
 			Assert.Equal("3", lines[0]);
 			Assert.Equal("", lines[15]);
-			Assert.Equal(new[] { "-16777216", "-16777116", "-8355712", "-16777077", "-16777216", "-8355712", "1", "0" }, lines.Skip(27));
+			Assert.Equal(new[] { "-16777216", "-16777116", "-8355712", "-16777077", "-16777216", "6", "1", "1" }, lines.Skip(27));
 		}
 
 		[Fact]
