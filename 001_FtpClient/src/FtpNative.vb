@@ -372,7 +372,7 @@ ErrorHandler:
         ' non-text files.
         If blnBinari = False Then lngLogis = FTP_TRANSFER_TYPE_ASCII
         ' fFailIfExists is False, so an existing local file of the same name is overwritten.
-        lngRetro = FtpGetFile(lngInternetConnect, strRemotePath, strLocalPath, False, INTERNET_FLAG_RELOAD, lngLogis, 0)
+        lngRetro = FtpGetFile(lngInternetConnect, strRemotePath, strLocalPath, False, FILE_ATTRIBUTE_NORMAL, lngLogis Or INTERNET_FLAG_RELOAD, 0)
         If lngRetro = 0 Then
             SetErrAndRaise(Err.LastDllError)
             Exit Sub
