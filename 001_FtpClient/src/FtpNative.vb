@@ -117,7 +117,7 @@ Public Partial Module FtpNative
     ''' Se è "true" stabilisce la modalità di connessione passiva, FTP. 
     Public Sub FtpConnectServer(ByVal strServer As String, ByVal strUser As String, ByVal strPswd As String, Optional ByVal strProxy As String = "", Optional ByVal blnPassive As Boolean = False)
         On Error GoTo ErrorHandler
-        Dim lngLogis1 As Long
+        Dim lngFlags As Long
         ' An empty proxy means a direct connection. Any other value is passed as the proxy name
         ' list.
         If strProxy <> "" Then lngInternetOpen = InternetOpen("WININET", INTERNET_OPEN_TYPE_PROXY, strProxy, "", 0) Else lngInternetOpen = InternetOpen("WININET", INTERNET_OPEN_TYPE_DIRECT, "", "", 0)
@@ -127,11 +127,11 @@ Public Partial Module FtpNative
             SetErrAndRaise(Err.LastDllError)
             Exit Sub
         End If
-        lngLogis1 = 0
+        lngFlags = 0
         ' Zero selects active mode. Passive mode is only requested when the caller asks for it.
-        If blnPassive Then lngLogis1 = INTERNET_FLAG_PASSIVE
+        If blnPassive Then lngFlags = INTERNET_FLAG_PASSIVE
         ' Port 0 lets WinINet use the default FTP port.
-        lngInternetConnect = InternetConnect(lngInternetOpen, strServer, INTERNET_INVALID_PORT_NUMBER, strUser, strPswd, INTERNET_SERVICE_FTP, lngLogis1, 0)
+        lngInternetConnect = InternetConnect(lngInternetOpen, strServer, INTERNET_INVALID_PORT_NUMBER, strUser, strPswd, INTERNET_SERVICE_FTP, lngFlags, 0)
         If lngInternetConnect = 0 Then
             SetErrAndRaise(Err.LastDllError)
             Exit Sub
@@ -171,20 +171,18 @@ ErrorHandler:
     ''' Restituisce il percorso corrente sul server FTP.
     Public Function FtpPwd() As String
         On Error GoTo ErrorHandler
-        Dim lngMaxPath As Long, lngRetro As Long, tmpCurrentDirectory As String
-        Dim lngLogis As Integer
+        Dim lngRetro As Long, tmpCurrentDirectory As String
+        Dim lngLength As Integer
         FtpPwd = ""
         If lngInternetOpen = 0 Then
             Err.Raise(9999, SourceFile, "It is not connected to the ftp server")
             Exit Function
         End If
-        lngMaxPath = 260
         ' The buffer starts as 260 nulls, so the trim below finds a terminator after any shorter
         ' path.
         tmpCurrentDirectory = New String(Chr(0), MAX_PATH)
-        lngLogis = lngMaxPath
-        lngRetro = FtpGetCurrentDirectory(lngInternetConnect, tmpCurrentDirectory, lngLogis)
-        lngMaxPath = lngLogis
+        lngLength = MAX_PATH
+        lngRetro = FtpGetCurrentDirectory(lngInternetConnect, tmpCurrentDirectory, lngLength)
         If lngRetro = 0 Then
             SetErrAndRaise(Err.LastDllError)
             Exit Function
@@ -362,17 +360,17 @@ ErrorHandler:
     ''' Se è **True** indica un trasferimento binario, in caso contrario se è **False** indica un tipo di trasferimento ASCII.
     Public Sub FtpGet(ByVal strLocalPath As String, ByVal strRemotePath As String, Optional ByVal blnBinari As Boolean = True)
         On Error GoTo ErrorHandler
-        Dim lngRetro As Long, lngLogis As Long
+        Dim lngRetro As Long, lngFlags As Long
         If lngInternetOpen = 0 Then
             Err.Raise(9999, SourceFile, "It is not connected to the ftp server")
             Exit Sub
         End If
-        lngLogis = FTP_TRANSFER_TYPE_BINARY
+        lngFlags = FTP_TRANSFER_TYPE_BINARY
         ' Binary is the default. ASCII mode lets the server convert line endings, which alters
         ' non-text files.
-        If blnBinari = False Then lngLogis = FTP_TRANSFER_TYPE_ASCII
+        If blnBinari = False Then lngFlags = FTP_TRANSFER_TYPE_ASCII
         ' fFailIfExists is False, so an existing local file of the same name is overwritten.
-        lngRetro = FtpGetFile(lngInternetConnect, strRemotePath, strLocalPath, False, FILE_ATTRIBUTE_NORMAL, lngLogis Or INTERNET_FLAG_RELOAD, 0)
+        lngRetro = FtpGetFile(lngInternetConnect, strRemotePath, strLocalPath, False, FILE_ATTRIBUTE_NORMAL, lngFlags Or INTERNET_FLAG_RELOAD, 0)
         If lngRetro = 0 Then
             SetErrAndRaise(Err.LastDllError)
             Exit Sub
@@ -390,15 +388,15 @@ ErrorHandler:
     ''' Se è **True** indica un trasferimento binario, in caso contrario se è **False** indica un tipo di trasferimento ASCII.
     Public Sub FtpPut(ByVal strLocalPath As String, ByVal strRemotePath As String, Optional ByVal blnBinari As Boolean = True)
         On Error GoTo ErrorHandler
-        Dim lngRetro As Long, lngLogis As Long
+        Dim lngRetro As Long, lngFlags As Long
         If lngInternetOpen = 0 Then
             Err.Raise(9999, SourceFile, "It is not connected to the ftp server")
             Exit Sub
         End If
-        lngLogis = FTP_TRANSFER_TYPE_BINARY
-        If blnBinari = False Then lngLogis = FTP_TRANSFER_TYPE_ASCII
+        lngFlags = FTP_TRANSFER_TYPE_BINARY
+        If blnBinari = False Then lngFlags = FTP_TRANSFER_TYPE_ASCII
         ' FtpPutFile takes local then remote, which matches this method's parameter order.
-        lngRetro = FtpPutFile(lngInternetConnect, strLocalPath, strRemotePath, lngLogis, 0)
+        lngRetro = FtpPutFile(lngInternetConnect, strLocalPath, strRemotePath, lngFlags, 0)
         If lngRetro = 0 Then
             SetErrAndRaise(Err.LastDllError)
             Exit Sub
