@@ -62,25 +62,25 @@ namespace NStart
 		{
 			string File1;
 
-			int Keys1
-				,ADeta1
-				,AInn1;
-			string ADH1
-				,AKatu1;
-			int ASort1
-				,AMoji1
-				,ABold1
-				,AColor1
-				,AHSyu1
-				,AHSyu2;
-			string AHSyu3
-				,AStar1;
-			int AStar2
-				,AStar3;
-			string APaint1;
-			int AWin3
-				,AWin4;
-			string AWin5;
+			int ABC
+				,ADate
+				,Click;
+			string ComB
+				,ComP;
+			int ComZ
+				,DH
+				,H1
+				,H2
+				,H3
+				,H4;
+			string HTeam
+				,Inn;
+			int PType1
+				,PType2;
+			string Set;
+			int TB
+				,Tie;
+			string VTeam;
 			int AWin6;
 			string AWin7;
 			int AWin8;
@@ -176,44 +176,44 @@ namespace NStart
 					// The casts assume DWORD and string values. Any other type throws into the
 					// outer catch. That deletes regi.txt and starts the installer without saved
 					// settings.
-					Keys1=(int)Key1.GetValue("ABC",0);
+					ABC=(int)Key1.GetValue("ABC",0);
 
-					ADeta1=(int)Key1.GetValue("ADate",0);
+					ADate=(int)Key1.GetValue("ADate",0);
 
-					AInn1=(int)Key1.GetValue("Click",1);
+					Click=(int)Key1.GetValue("Click",1);
 
-					ADH1=(string)Key1.GetValue("ComB","3.1");
+					ComB=(string)Key1.GetValue("ComB","3.1");
 
-					AKatu1=(string)Key1.GetValue("ComP","1.0");
+					ComP=(string)Key1.GetValue("ComP","1.0");
 
-					ASort1=(int)Key1.GetValue("ComZ",9);
+					ComZ=(int)Key1.GetValue("ComZ",9);
 
-					AMoji1=(int)Key1.GetValue("DH",0);
+					DH=(int)Key1.GetValue("DH",0);
 
-					ABold1=(int)Key1.GetValue("H1",1);
+					H1=(int)Key1.GetValue("H1",1);
 
-					AColor1=(int)Key1.GetValue("H2",1);
+					H2=(int)Key1.GetValue("H2",1);
 
-					AHSyu1=(int)Key1.GetValue("H3",1);
+					H3=(int)Key1.GetValue("H3",1);
 
-					AHSyu2=(int)Key1.GetValue("H4",1);
+					H4=(int)Key1.GetValue("H4",1);
 
-					AHSyu3=(string)Key1.GetValue("Hteam","チーム2");
+					HTeam=(string)Key1.GetValue("Hteam","チーム2");
 
-					AStar1=(string)Key1.GetValue("Inn","9");
+					Inn=(string)Key1.GetValue("Inn","9");
 
-					AStar2=(int)Key1.GetValue("PType1",8192);
+					PType1=(int)Key1.GetValue("PType1",8192);
 
-					AStar3=(int)Key1.GetValue("PType2",8192);
+					PType2=(int)Key1.GetValue("PType2",8192);
 
 					// With no default this can be null, and WriteLine then writes an empty line.
-					APaint1=(string)Key1.GetValue("Set");
+					Set=(string)Key1.GetValue("Set");
 
-					AWin3=(int)Key1.GetValue("TB",0);
+					TB=(int)Key1.GetValue("TB",0);
 
-					AWin4=(int)Key1.GetValue("Tie",10);
+					Tie=(int)Key1.GetValue("Tie",10);
 
-					AWin5=(string)Key1.GetValue("Vteam","チーム1");
+					VTeam=(string)Key1.GetValue("Vteam","チーム1");
 
 					Key1.Close();
 
@@ -299,25 +299,25 @@ namespace NStart
 					// The line order is the file format, 35 lines in all, so the reader of
 					// regi.txt must use the same order. The copy made earlier is overwritten here.
 					sw1=new IO.StreamWriter(Folder1+@"\Cylavio\野球簿\regi.txt",false);
-					sw1.WriteLine(Keys1);
-					sw1.WriteLine(ADeta1);
-					sw1.WriteLine(AInn1);
-					sw1.WriteLine(ADH1);
-					sw1.WriteLine(AKatu1);
-					sw1.WriteLine(ASort1);
-					sw1.WriteLine(AMoji1);
-					sw1.WriteLine(ABold1);
-					sw1.WriteLine(AColor1);
-					sw1.WriteLine(AHSyu1);
-					sw1.WriteLine(AHSyu2);
-					sw1.WriteLine(AHSyu3);
-					sw1.WriteLine(AStar1);
-					sw1.WriteLine(AStar2);
-					sw1.WriteLine(AStar3);
-					sw1.WriteLine(APaint1);
-					sw1.WriteLine(AWin3);
-					sw1.WriteLine(AWin4);
-					sw1.WriteLine(AWin5);
+					sw1.WriteLine(ABC);
+					sw1.WriteLine(ADate);
+					sw1.WriteLine(Click);
+					sw1.WriteLine(ComB);
+					sw1.WriteLine(ComP);
+					sw1.WriteLine(ComZ);
+					sw1.WriteLine(DH);
+					sw1.WriteLine(H1);
+					sw1.WriteLine(H2);
+					sw1.WriteLine(H3);
+					sw1.WriteLine(H4);
+					sw1.WriteLine(HTeam);
+					sw1.WriteLine(Inn);
+					sw1.WriteLine(PType1);
+					sw1.WriteLine(PType2);
+					sw1.WriteLine(Set);
+					sw1.WriteLine(TB);
+					sw1.WriteLine(Tie);
+					sw1.WriteLine(VTeam);
 					sw1.WriteLine(AWin6);
 					sw1.WriteLine(AWin7);
 					sw1.WriteLine(AWin8);
